@@ -628,7 +628,7 @@ CommError:
 
             Me.COM_Port.ReadBufferSize = 1024
             Me.COM_Port.Handshake = Handshake.XOnXOff
-            Me.COM_Port.DiscardNull = True
+            If Type.GetType("Mono.Runtime") Is Nothing Then Me.COM_Port.DiscardNull = True
             Me.COM_Port.BaudRate = 115200
             Me.COM_Port.DataBits = 8
             Me.COM_Port.Parity = Parity.None
