@@ -31,7 +31,7 @@ Public Class JobTests
     Private Answer As Func(Of String, DialogResult) = Function(text) If(text = RepeatQuestion, DialogResult.No, DialogResult.OK)
     Private OnTick As Action
     Private Chosen As String
-    Private Form As frmMain
+    Private MainForm As frmMain
 
     Private Function StartUnit(ByVal port As String, Optional ByVal silent As Boolean = False) As String
         Dim Received As String = Path.Combine(Work, Path.GetFileName(port) & ".received")
@@ -44,8 +44,8 @@ Public Class JobTests
     End Function
 
     Private Sub ShowForm()
-        Form = New frmMain
-        Form.Show()
+        MainForm = New frmMain
+        MainForm.Show()
         AddHandler Ticker.Tick, AddressOf Tick
         Ticker.Start()
     End Sub
@@ -59,7 +59,7 @@ Public Class JobTests
                     Shown.Add(CStr(Text))
                     Open.DialogResult = Answer(CStr(Text))
                 End If
-            ElseIf Open IsNot Form AndAlso Open.Visible Then
+            ElseIf Open IsNot MainForm AndAlso Open.Visible Then
                 If Chosen Is Nothing Then Open.CancelButton.PerformClick() Else Open.AcceptButton.PerformClick()
             End If
         Next
@@ -68,8 +68,8 @@ Public Class JobTests
 
     Private Sub Browse(ByVal file As String)
         Chosen = file
-        Form.OpenFileDialog1.FileName = If(file, "")
-        Form.btnBrowse.PerformClick()
+        MainForm.OpenFileDialog1.FileName = If(file, "")
+        MainForm.btnBrowse.PerformClick()
     End Sub
 
     Private Function WriteHex(ByVal name As String, ByVal ParamArray lines As String()) As String
@@ -80,9 +80,9 @@ Public Class JobTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Ticker.Dispose()
-        If Form IsNot Nothing Then
-            Form.COM_Port?.Close()
-            Form.Dispose()
+        If MainForm IsNot Nothing Then
+            MainForm.COM_Port?.Close()
+            MainForm.Dispose()
         End If
         For Each Unit As Process In Units
             Unit.Kill()
@@ -96,14 +96,14 @@ Public Class JobTests
         StartUnit("/dev/ttyACM0")
         ShowForm()
 
-        Dim Listed As String() = Form.cbPorts.Items.Cast(Of String)().ToArray()
+        Dim Listed As String() = MainForm.cbPorts.Items.Cast(Of String)().ToArray()
         Assert.Equal(IO.Ports.SerialPort.GetPortNames().OrderBy(Function(p) p, StringComparer.CurrentCulture), Listed)
-        Assert.Equal("/dev/ttyACM0", Form.cbPorts.Text)
-        Assert.Equal("/dev/ttyACM0", Form.COM_Port.PortName)
-        Assert.True(Form.COM_Port.IsOpen)
-        Assert.Equal(115200, Form.COM_Port.BaudRate)
-        Assert.Equal("0000", Form.lblAddress.Text)
-        Assert.False(Form.btnDownload.Enabled)
+        Assert.Equal("/dev/ttyACM0", MainForm.cbPorts.Text)
+        Assert.Equal("/dev/ttyACM0", MainForm.COM_Port.PortName)
+        Assert.True(MainForm.COM_Port.IsOpen)
+        Assert.Equal(115200, MainForm.COM_Port.BaudRate)
+        Assert.Equal("0000", MainForm.lblAddress.Text)
+        Assert.False(MainForm.btnDownload.Enabled)
         Assert.Empty(Shown)
     End Sub
 
@@ -114,8 +114,8 @@ Public Class JobTests
 
         Browse(WriteHex("browse.hex", HexLines))
 
-        Assert.Equal(Path.Combine(Work, "browse.hex"), Form.lblFileName.Text)
-        Assert.True(Form.btnDownload.Enabled)
+        Assert.Equal(Path.Combine(Work, "browse.hex"), MainForm.lblFileName.Text)
+        Assert.True(MainForm.btnDownload.Enabled)
     End Sub
 
     <Fact>
@@ -124,14 +124,14 @@ Public Class JobTests
         ShowForm()
         Browse(WriteHex("download.hex", HexLines))
 
-        Form.btnDownload.PerformClick()
+        MainForm.btnDownload.PerformClick()
 
         Assert.Equal(HexLines, File.ReadAllLines(Received))
-        Assert.True(Form.lblDone.Visible)
-        Assert.Equal(100, Form.ProgressBar1.Value)
-        Assert.Equal("8000110", Form.lblAddress.Text)   ' 08000000 from the type 4 record plus 0110
+        Assert.True(MainForm.lblDone.Visible)
+        Assert.Equal(100, MainForm.ProgressBar1.Value)
+        Assert.Equal("8000110", MainForm.lblAddress.Text)   ' 08000000 from the type 4 record plus 0110
         Assert.Equal({RepeatQuestion}, Shown)
-        Assert.True(Form.btnDownload.Visible AndAlso Form.btnDownload.Enabled)
+        Assert.True(MainForm.btnDownload.Visible AndAlso MainForm.btnDownload.Enabled)
     End Sub
 
     <Fact>
@@ -145,11 +145,11 @@ Public Class JobTests
                      Return DialogResult.Yes
                  End Function
 
-        Form.btnDownload.PerformClick()
+        MainForm.btnDownload.PerformClick()
 
         Assert.Equal({RepeatQuestion, RepeatQuestion}, Shown)
         Assert.Equal(HexLines, File.ReadAllLines(Received))
-        Assert.True(Form.lblDone.Visible)
+        Assert.True(MainForm.lblDone.Visible)
     End Sub
 
     <Fact>
@@ -159,16 +159,16 @@ Public Class JobTests
         Browse(WriteHex("stop.hex", HexLines))
         Dim Clicked As DateTime = Now.AddSeconds(2)
         OnTick = Sub()
-                     If Now > Clicked AndAlso Form.btnStopDownload.Visible Then Form.btnStopDownload.PerformClick()
+                     If Now > Clicked AndAlso MainForm.btnStopDownload.Visible Then MainForm.btnStopDownload.PerformClick()
                  End Sub
 
-        Form.btnDownload.PerformClick()
+        MainForm.btnDownload.PerformClick()
 
         Assert.True(Now > Clicked)
         Assert.Equal({NoResponse, RepeatQuestion}, Shown)
-        Assert.True(Form.btnDownload.Visible AndAlso Form.btnDownload.Enabled)
-        Assert.False(Form.btnStopDownload.Visible)
-        Assert.False(Form.lblDone.Visible)
+        Assert.True(MainForm.btnDownload.Visible AndAlso MainForm.btnDownload.Enabled)
+        Assert.False(MainForm.btnStopDownload.Visible)
+        Assert.False(MainForm.lblDone.Visible)
     End Sub
 
     <Fact>
@@ -176,15 +176,15 @@ Public Class JobTests
         Dim First As String = StartUnit("/dev/ttyACM0")
         Dim Second As String = StartUnit("/dev/ttyACM1")
         ShowForm()
-        Dim Before As IO.Ports.SerialPort = Form.COM_Port
+        Dim Before As IO.Ports.SerialPort = MainForm.COM_Port
 
-        Form.cbPorts.SelectedItem = "/dev/ttyACM1"
+        MainForm.cbPorts.SelectedItem = "/dev/ttyACM1"
 
         Assert.False(Before.IsOpen)
-        Assert.Equal("/dev/ttyACM1", Form.COM_Port.PortName)
-        Assert.True(Form.COM_Port.IsOpen)
+        Assert.Equal("/dev/ttyACM1", MainForm.COM_Port.PortName)
+        Assert.True(MainForm.COM_Port.IsOpen)
         Browse(WriteHex("pick.hex", HexLines))
-        Form.btnDownload.PerformClick()
+        MainForm.btnDownload.PerformClick()
         Assert.Equal(HexLines, File.ReadAllLines(Second))
         Assert.False(File.Exists(First))
     End Sub
@@ -222,18 +222,18 @@ Public Class JobTests
 
         ' The unit refuses a record whose checksum is wrong, and the download stops there.
         Browse(WriteHex("bad.hex", HexLines(0), ":100100000102030405060708090A0B0C0D0E0F1068", HexLines(3)))
-        Form.btnDownload.PerformClick()
+        MainForm.btnDownload.PerformClick()
         Assert.Equal({NoResponse, NotFinished, RepeatQuestion}, Shown)
-        Assert.False(Form.lblDone.Visible)
+        Assert.False(MainForm.lblDone.Visible)
         Assert.False(File.Exists(Received))
 
         ' Browse cancelled leaves no file name, which can't be opened.
         Shown.Clear()
         Browse(Nothing)
-        Form.btnDownload.PerformClick()
+        MainForm.btnDownload.PerformClick()
         Assert.Equal(2, Shown.Count)
         Assert.Contains("occurred trying to open the input file", Shown(0))
         Assert.Equal(RepeatQuestion, Shown(1))
-        Assert.True(Form.btnDownload.Visible)
+        Assert.True(MainForm.btnDownload.Visible)
     End Sub
 End Class
