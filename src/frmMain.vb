@@ -174,13 +174,13 @@ DOAGAIN:
         On Error GoTo TimedOut
 
         COM_Port.ReadTimeout = 1000
-        ' ErrNbr is normally -1 here after end of file, so this loop reads a single character. Any
-        ' reply within 1 s leaves ErrNbr at -1 and counts as success. A timeout jumps to TimedOut,
-        ' which stores the positive error number and fails the check below. When the loop above
-        ' ended with ErrNbr at 0, this keeps reading until a 6 arrives or a timeout occurs.
+        ' ErrNbr is normally -1 here after end of file, or 0 when the loop above ended for another
+        ' reason. Either way this skips other characters until a 6 (ACK) arrives. A wait of over 1 s
+        ' jumps to TimedOut, which stores the positive error number that ends this loop and fails
+        ' the check below.
         Do
             NbrSolidus = COM_Port.ReadChar()
-        Loop Until ((NbrSolidus = 6) Or (ErrNbr <> 0))
+        Loop Until ((NbrSolidus = 6) Or (ErrNbr > 0))
 
         ' ErrNbr is -1 after reaching end of file, 0 when the loop ended for another reason, and
         ' positive after a read error or timeout, so only a positive value marks failure here.
@@ -433,10 +433,11 @@ SendError:
         On Error GoTo CommError
         RetryCount = WakeupRetryCount
         ' ******************************************************************************
-        '  Read characters from the unit until it reports that it is ready to load
-        '   (or sends an ACK), up to a total number of tries.
+        '  Wake the unit's loader, then read characters from the unit until it reports
+        '   that it is ready to load (or sends an ACK), up to a total number of tries.
         ' ******************************************************************************
         COM_Port.WriteTimeout = 500
+        COM_Port.Write({LoaderWakeupChar}, 0, 1)
         ' A read timeout jumps to CommError, which sets x to 0 and resumes at the printable check,
         ' so silence only uses up one retry. With 100000 retries of 200 ms each, a silent unit is
         ' waited on for up to about 5.5 hours unless Stop is pressed; the DoEvents below lets that
@@ -503,9 +504,10 @@ CommError:
             Case 2, 4
                 AddrLower2Bytes = MULTIPLIER_1BYTE * Me.HexAscToNumber(aLine.Substring(3, 2)) + Me.HexAscToNumber(aLine.Substring(5, 2))
                 ' Example: ":020000040800F2" gives AddrUpper2Bytes = &H0800 * 65536 = &H08000000,
-                ' and a following ":10010000..." data record then shows 8000100.
+                ' and a following ":10010000..." data record then shows 8000100. A type 2 segment
+                ' moves up 4 bits instead: ":020000021000EC" gives &H1000 * 16 = &H10000.
                 AddrUpper2Bytes = MULTIPLIER_1BYTE * Me.HexAscToNumber(aLine.Substring(9, 2)) + Me.HexAscToNumber(aLine.Substring(11, 2))
-                AddrUpper2Bytes = MULTIPLIER_2BYTE * AddrUpper2Bytes
+                AddrUpper2Bytes = If(Nbr = 2, 16, MULTIPLIER_2BYTE) * AddrUpper2Bytes
 
             Case 3, 5
                 ' For types 3 and 5 the address comes from the four data bytes: characters 9-12

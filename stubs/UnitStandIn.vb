@@ -1,9 +1,10 @@
 ' Stand-in for the unit, a device that is not on these machines. It links a pseudo-terminal at the
-' given port name, so the program opens it as its serial port, and answers as the unit's loader:
-' it announces "Ready to load" about once a second while idle (not with --silent), answers each
-' line that starts with ':' with ACK when it is a good Intel HEX record and NAK when it is not, and
-' after the end-of-file record sends one more ACK, having written the records it accepted to the
-' output file. A download with no line for a few seconds is dropped.
+' given port name, so the program opens it as its serial port, and answers as the unit: it sleeps
+' until the wake-up byte (0x17) starts its loader, which announces "Ready to load" about once a
+' second while idle (not with --silent). The loader answers each line that starts with ':' with
+' ACK when it is a good Intel HEX record and NAK when it is not. After the end-of-file record it
+' writes the records it accepted to the output file, answers with one more ACK (NAK when the file
+' can't be written) and sleeps again. A download with no line for a few seconds is dropped.
 ' Usage: mono UnitStandIn.exe PORT OUTPUT-FILE [--silent]
 Imports System.Collections.Generic
 Imports System.IO
@@ -17,6 +18,7 @@ Module UnitStandIn
     Private Const O_NONBLOCK As Integer = &H800
     Private Const ACK As Byte = 6
     Private Const NAK As Byte = 21
+    Private Const WakeUp As Byte = 23
     Private Const DownloadTimeoutSeconds As Integer = 5
 
     Private Declare Function posix_openpt Lib "libc" (ByVal flags As Integer) As Integer
@@ -32,6 +34,7 @@ Module UnitStandIn
 
     Private Master As Integer
     Private Downloading As Boolean
+    Private Awake As Boolean
     Private ReadOnly Accepted As New List(Of String)
 
     Function Main(ByVal args As String()) As Integer
@@ -63,7 +66,12 @@ Module UnitStandIn
         Do
             Dim Count As Integer = CInt(read(Master, Buffer, New IntPtr(Buffer.Length)))
             For i As Integer = 0 To Count - 1
-                If Buffer(i) = 13 Then
+                If Buffer(i) = WakeUp Then
+                    Awake = True
+                    Downloading = False
+                    Accepted.Clear()
+                    LastAnnounced = Nothing
+                ElseIf Buffer(i) = 13 Then
                     Answer(Line.ToString(), args(1))
                     Line.Clear()
                     LastLine = Now
@@ -75,7 +83,7 @@ Module UnitStandIn
                 Downloading = False
                 Accepted.Clear()
             End If
-            If Not Downloading AndAlso Not Silent AndAlso (Now - LastAnnounced).TotalSeconds >= 1 Then
+            If Awake AndAlso Not Downloading AndAlso Not Silent AndAlso (Now - LastAnnounced).TotalSeconds >= 1 Then
                 Send(Encoding.ASCII.GetBytes("Ready to load" & vbCrLf))
                 LastAnnounced = Now
             End If
@@ -94,11 +102,16 @@ Module UnitStandIn
         Send({ACK})
         If record.Substring(7, 2) = "01" Then
             ' End of file: the image is programmed, so the records are written and one more ACK
-            ' tells the program so.
-            File.WriteAllLines(outputFile, Accepted)
-            Send({ACK})
+            ' tells the program so, or a NAK that they could not be.
+            Try
+                File.WriteAllLines(outputFile, Accepted)
+                Send({ACK})
+            Catch
+                Send({NAK})
+            End Try
             Accepted.Clear()
             Downloading = False
+            Awake = False
         End If
     End Sub
 

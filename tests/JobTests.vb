@@ -28,6 +28,7 @@ Public Class JobTests
     Private ReadOnly Ports As New List(Of String)
     Private ReadOnly Ticker As New Timer With {.Interval = 100}
     Private ReadOnly Shown As New List(Of String)
+    Private ReadOnly Deadline As DateTime = Now.AddSeconds(30)   ' a download still going then is stopped
     Private Answer As Func(Of String, DialogResult) = Function(text) If(text = RepeatQuestion, DialogResult.No, DialogResult.OK)
     Private OnTick As Action
     Private Chosen As String
@@ -63,6 +64,7 @@ Public Class JobTests
                 If Chosen Is Nothing Then Open.CancelButton.PerformClick() Else Open.AcceptButton.PerformClick()
             End If
         Next
+        If Now > Deadline AndAlso MainForm.btnStopDownload.Visible Then MainForm.btnStopDownload.PerformClick()
         OnTick?.Invoke()
     End Sub
 
@@ -235,5 +237,14 @@ Public Class JobTests
         Assert.Contains("occurred trying to open the input file", Shown(0))
         Assert.Equal(RepeatQuestion, Shown(1))
         Assert.True(MainForm.btnDownload.Visible)
+
+        ' The unit refuses the image it can't program (its stand-in can't write the output file).
+        Shown.Clear()
+        Directory.CreateDirectory(Received)
+        Browse(WriteHex("refused.hex", HexLines))
+        MainForm.btnDownload.PerformClick()
+        Directory.Delete(Received)
+        Assert.Equal({NotFinished, RepeatQuestion}, Shown)
+        Assert.False(MainForm.lblDone.Visible)
     End Sub
 End Class
