@@ -82,7 +82,7 @@ Public Class frmMain
         Dim sFileData As String
         Dim NbrBytes As Integer = 0
         Dim sFromDevice As String
-        Dim NbrSolidus As Integer
+        Dim ReplyChar As Integer
         Dim NbrBytesDownloaded As Integer
         Dim PercentDone As Integer
         Dim FileRdr As StreamReader
@@ -175,12 +175,12 @@ DOAGAIN:
 
         COM_Port.ReadTimeout = 1000
         ' ErrNbr is normally -1 here after end of file, or 0 when the loop above ended for another
-        ' reason. Either way this skips other characters until a 6 (ACK) arrives. A wait of over 1 s
+        ' reason. Either way this skips other characters until an ACK arrives. A wait of over 1 s
         ' jumps to TimedOut, which stores the positive error number that ends this loop and fails
         ' the check below.
         Do
-            NbrSolidus = COM_Port.ReadChar()
-        Loop Until ((NbrSolidus = 6) Or (ErrNbr > 0))
+            ReplyChar = COM_Port.ReadChar()
+        Loop Until ((ReplyChar = ACK) Or (ErrNbr > 0))
 
         ' ErrNbr is -1 after reaching end of file, 0 when the loop ended for another reason, and
         ' positive after a read error or timeout, so only a positive value marks failure here.
@@ -486,14 +486,14 @@ CommError:
     End Function
 
     Private Sub ShowAddress(ByVal aLine As String)
-        Dim Nbr As Integer
+        Dim RecordType As Integer
 
         ' Lines follow the Intel HEX layout ":LLAAAATT data CC". Characters 1-2 are the byte
         ' count, 3-6 the load offset and 7-8 the record type, and data starts at 9.
         ' AddrUpper2Bytes persists across lines and is reset only when a download starts, so data
         ' records are shown relative to the last type 2 or 4 record.
-        Nbr = HexAscToNumber(aLine.Substring(7, 2))
-        Select Case Nbr
+        RecordType = HexAscToNumber(aLine.Substring(7, 2))
+        Select Case RecordType
 
             Case 0
                 AddrLower2Bytes = MULTIPLIER_1BYTE * Me.HexAscToNumber(aLine.Substring(3, 2)) + Me.HexAscToNumber(aLine.Substring(5, 2))
@@ -507,7 +507,7 @@ CommError:
                 ' and a following ":10010000..." data record then shows 8000100. A type 2 segment
                 ' moves up 4 bits instead: ":020000021000EC" gives &H1000 * 16 = &H10000.
                 AddrUpper2Bytes = MULTIPLIER_1BYTE * Me.HexAscToNumber(aLine.Substring(9, 2)) + Me.HexAscToNumber(aLine.Substring(11, 2))
-                AddrUpper2Bytes = If(Nbr = 2, 16, MULTIPLIER_2BYTE) * AddrUpper2Bytes
+                AddrUpper2Bytes = If(RecordType = 2, 16, MULTIPLIER_2BYTE) * AddrUpper2Bytes
 
             Case 3, 5
                 ' For types 3 and 5 the address comes from the four data bytes: characters 9-12
