@@ -12,7 +12,7 @@ Public Class frmMain
     Private Const MULTIPLIER_2BYTE As Integer = 65536
     Private Const ACK As Integer = 6
     Private Const NAK As Integer = 21
-    Private Const LoaderWakeupChar As Byte = CByte(23)  '0x17: Ctrl/W:  Causes C-spy to bring us out of Sleep status, and startup Loader
+    Private Const LoaderWakeupChar As Byte = 23  '0x17: Ctrl/W:  Causes C-spy to bring us out of Sleep status, and startup Loader
     Private Const WakeupRetryCount As Integer = 100000
 
 #End Region
@@ -61,12 +61,7 @@ Public Class frmMain
     End Sub
 
     Private Sub OpenFileDialog1_FileOk(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles OpenFileDialog1.FileOk
-        Dim ErrNbr As Integer
-        Dim s As String
-
-        s = OpenFileDialog1.FileName
-
-        lblFileName.Text = s
+        lblFileName.Text = OpenFileDialog1.FileName
 
         If (Not String.IsNullOrEmpty(lblFileName.Text)) Then
             btnDownload.Enabled = True
@@ -81,7 +76,6 @@ Public Class frmMain
         Dim bDownloadOk As Boolean
         Dim sFileData As String
         Dim NbrBytes As Integer = 0
-        Dim sFromDevice As String
         Dim ReplyChar As Integer
         Dim NbrBytesDownloaded As Integer
         Dim PercentDone As Integer
@@ -544,7 +538,7 @@ CommError:
         ' Every character is assumed to be a hex digit of either case. Example: "1F" = 1 * 16 + 15
         ' = 31.
         For Each digit In hex
-            ascCode = Convert.ToInt32(Asc(digit))
+            ascCode = Asc(digit)
             If ascCode <= Asc("9"c) Then ascCode -= Asc("0"c) _
             Else If ascCode >= Asc("a"c) Then ascCode -= Asc("a"c) - 10 _
             Else ascCode -= Asc("A"c) - 10
@@ -690,7 +684,7 @@ EndOfFunction:
             TempPort = My.Computer.Ports.OpenSerialPort(s)
             LogFile.LogMessage(sFuncName, " " & x.ToString & "  " & s)
             TempPort.Close()
-            Me.cbPorts.Items.Add(New String(s))
+            Me.cbPorts.Items.Add(s)
         Next
         ' ******************************************************************************
         '  Select the first serial port item if any ports were found
