@@ -539,11 +539,16 @@ CommError:
         ' = 31.
         For Each digit In hex
             ascCode = Asc(digit)
-            If ascCode <= Asc("9"c) Then ascCode -= Asc("0"c) _
-            Else If ascCode >= Asc("a"c) Then ascCode -= Asc("a"c) - 10 _
-            Else ascCode -= Asc("A"c) - 10
+            If ascCode <= Asc("9"c) Then
+                ascCode -= Asc("0"c)
+            ElseIf ascCode >= Asc("a"c) Then
+                ascCode -= Asc("a"c) - 10
+            Else
+                ascCode -= Asc("A"c) - 10
+            End If
             nbr = nbr * 16 + ascCode
-        Next : Return nbr
+        Next
+        Return nbr
     End Function
 
     Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
