@@ -77,7 +77,6 @@ Public Class frmMain
         Dim sFileData As String
         Dim NbrBytes As Integer = 0
         Dim ReplyChar As Integer
-        Dim NbrBytesDownloaded As Integer
         Dim PercentDone As Integer
         Dim FileRdr As StreamReader
         Dim sFuncName As String = "btnDownload_Click"
